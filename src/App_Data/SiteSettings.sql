@@ -1,0 +1,1 @@
+CREATE TABLE SiteSettings (Sitename nvarchar(50) NULL, Modem_PhoneNum nvarchar(255) NULL)
