@@ -45,7 +45,7 @@ Public Class MasterPage
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim connStr As String = ConfigurationManager.ConnectionStrings("WGRDataConnectionString").ConnectionString
         Dim Sitename As String
-        Dim queryString As String = "SELECT Sitename,Modem_PhoneNum from SiteSettings"
+        Dim queryString As String = "SELECT Sitename,DeviceType from SiteSettings"
 
         Try
             Dim lang As String = ""
@@ -71,8 +71,7 @@ Public Class MasterPage
                     ' IIf evaluates both branches before choosing. A NULL site name becomes "",
                     ' and the label then keeps its markup text.
                     Sitename = IIf(reader.Item(0) Is DBNull.Value, "", reader.Item(0))
-                    ' The second selected column is used as the semicolon-separated device type
-                    ' list.
+                    ' DeviceType is the semicolon-separated device type list.
                     DeviceType = reader.Item(1)
 
                 Loop

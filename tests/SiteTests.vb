@@ -36,12 +36,12 @@ Public Class Site
         End Using
     End Sub
 
-    ''' <summary>Makes SiteSettings anew with the given (Sitename, Modem_PhoneNum) pairs as its rows.</summary>
+    ''' <summary>Makes SiteSettings anew with the given (Sitename, DeviceType) pairs as its rows, each with a modem phone number.</summary>
     Public Sub SetRows(ParamArray pairs As String())
         Sql("DROP TABLE IF EXISTS SiteSettings")
         Sql(File.ReadAllText(Path.Combine(Root, "src/App_Data/SiteSettings.sql")))
         For i As Integer = 0 To pairs.Length - 1 Step 2
-            Sql("INSERT INTO SiteSettings VALUES (@p0, @p1)", pairs(i), pairs(i + 1))
+            Sql("INSERT INTO SiteSettings VALUES (@p0, '555-0100', @p1)", pairs(i), pairs(i + 1))
         Next
     End Sub
 
