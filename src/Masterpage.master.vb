@@ -107,11 +107,9 @@ Public Class MasterPage
     ''' </summary>
     Public Sub UpdateMenu()
 
-        Dim DeviceTypes As String = DeviceType
-
         ' Type checks below use Contains on the whole string, not on these elements. For example,
         ' "WBC" also matches "WBCM", and "WGR/WTR" must appear with the slash.
-        Dim DeviceTypeList() As String = DeviceTypes.Split(";")
+        Dim DeviceTypeList() As String = DeviceType.Split(";")
         If DeviceTypeList.Length = 0 Then Return
 
         If DeviceType.Contains("WSTM") = False Then
@@ -122,10 +120,9 @@ Public Class MasterPage
         End If
 
 
-        Dim i As Integer = 0
         ' Sections are found by exact item text. Renaming a top-level item in the markup stops its
         ' section from being rebuilt.
-        For i = 0 To Menu1.Items.Count - 1
+        For i As Integer = 0 To Menu1.Items.Count - 1
             Dim item_text As String = Menu1.Items(i).Text
 
             If item_text = "Readings" Then
